@@ -76,7 +76,7 @@ Public Class APS
                 ' CDate and CDec parse with the current culture and throw InvalidCastException on
                 ' text they cannot read.
                 myPmtInf.ReqdExctnDt = CDate(PaymentData.Descendants("Header").Single.Descendants("ReqdExctnDt").Single.Value)
-                myPmtInf.Nm = PaymentData.Descendants("Header").Single.Descendants("PmtInfId").Single.Value
+                myPmtInf.Nm = PaymentData.Descendants("Header").Single.Descendants("Nm").Single.Value
                 myPmtInf.IBAN = PaymentData.Descendants("Header").Single.Descendants("IBAN").Single.Value
                 myPmtInf.BIC = strBIC
 
@@ -108,7 +108,7 @@ Public Class APS
                 ' A value like "%TEMP%\out" is expanded. Unknown variables are left as written.
                 myAPS.DestinationDirectoryPath = Environment.ExpandEnvironmentVariables(_Settings.DestinationDirectoryPath)
 
-                myAPS.SaveFile()
+                blnError = Not myAPS.SaveFile()
 
             Else
                 blnError = True
@@ -257,7 +257,7 @@ Public Class APS
     ''' The handler fills SettingValue on the same args object. Raising with no subscriber throws
     ''' instead of returning empty.
     ''' </summary>
-    Friend Sub RaiseSettingAction(ByRef e As PluginSettingsEventArgs) Implements iJ2BaseSettingsPI.RaiseSettingAction
+    Friend Sub RaiseSettingAction(ByRef e As PluginSettingsEventArgs)
         If SettingsActionEvent IsNot Nothing Then
             RaiseEvent SettingsAction(Me, e)
         Else
@@ -287,7 +287,7 @@ Public Class APS
     Private Sub GetSettings()
 
         If _Settings Is Nothing Then
-            ' A Nothing SettingAction is the read request. SetSettings uses SetSettingValue to
+            ' A Nothing SettingAction is the read request. SetSettings uses SetSetting to
             ' write.
             Dim myArgs As New PluginSettingsEventArgs() With {.SettingAction = Nothing, .Plugin = Me, .SettingName = "General"}
             RaiseSettingAction(myArgs)
@@ -306,7 +306,7 @@ Public Class APS
         If _Settings IsNot Nothing Then
             Dim myArgs As New PluginSettingsEventArgs() With {.SettingAction = Nothing, .Plugin = Me, .SettingName = "General"}
             myArgs.SettingValue = _Settings.SerializeToXML
-            myArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSettingValue
+            myArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
             RaiseSettingAction(myArgs)
         End If
 

@@ -21,7 +21,7 @@ Namespace BOV_EPayments
         Implements iEPayments, iJ2BasePI, J2BasePI.iJ2BaseSettingsPI, IBSPI.IIBSPI
 #Region "Plugin Settings. interface and class"
 
-        Public Property enuSettingsType As J2BasePI.App_Library.enumPluginSettingsType = J2BasePI.App_Library.enumPluginSettingsType.standalone
+        Public Property enuSettingsType As J2BasePI.App_Library.enumPluginSettingsType = J2BasePI.App_Library.enumPluginSettingsType.standalone Implements iJ2BaseSettingsPI.enuSettingsType
 
         Private ReadOnly Property SettingsO As Object
             Get
@@ -31,7 +31,7 @@ Namespace BOV_EPayments
 
         Private _SettingsO As Object
 
-        Public Property GetSuffixName As String = ""
+        Public Property GetSuffixName As String = "" Implements iJ2BaseSettingsPI.GetSuffixName
 
         Friend _Settings As clsPluginSettings = Nothing
 
@@ -122,7 +122,7 @@ Namespace BOV_EPayments
 #End Region
 
         Public ReadOnly Property EPaymentFile As IO.FileInfo = Nothing Implements iEPayments.EPaymentFile
-        Public Property PaymentData As XElement
+        Public Property PaymentData As XElement Implements iEPayments.PaymentData
         Public ReadOnly Property IBAN As String Implements iEPayments.IBAN
             Get
                 GetSettings()

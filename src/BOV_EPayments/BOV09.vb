@@ -37,11 +37,11 @@ Namespace BOV_EPayments
                 ' The value is read from the host once and then cached for the object's life.
                 ' Later edits through EditSettings do not change it.
                 If Not _SortOrder.HasValue Then
-                    Dim valueOBJ As clsPluginSettings09 = Nothing
-                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetValue, .Plugin = Me, .SettingName = "General"}
+                    Dim valueOBJ As clsPluginSettings = Nothing
+                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                     RaiseSettingAction(aregvs)
                     If aregvs.SettingValue IsNot Nothing Then
-                        valueOBJ = clsPluginSettings09.DeserializeFromXML(CStr(aregvs.SettingValue))
+                        valueOBJ = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
                     End If
                     If valueOBJ Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
@@ -64,11 +64,11 @@ Namespace BOV_EPayments
                 ' Same one-time caching as SortOrder. The first read throws if the host returns no
                 ' settings.
                 If Not Me._Enabled.HasValue Then
-                    Dim valueOBJ As clsPluginSettings09 = Nothing
-                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetValue, .Plugin = Me, .SettingName = "General"}
+                    Dim valueOBJ As clsPluginSettings = Nothing
+                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                     RaiseSettingAction(aregvs)
                     If aregvs.SettingValue IsNot Nothing Then
-                        valueOBJ = clsPluginSettings09.DeserializeFromXML(CStr(aregvs.SettingValue))
+                        valueOBJ = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
                     End If
                     If valueOBJ Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
@@ -240,15 +240,15 @@ Namespace BOV_EPayments
 
 #End Region
 
-        Friend _Settings As clsPluginSettings09 = Nothing
+        Friend _Settings As clsPluginSettings = Nothing
         Private Sub SetSettings()
             ' set back values
             If _Settings IsNot Nothing Then
-                ' The arguments are switched to SetValue before raising, so the host receives a
+                ' The arguments are switched to SetSetting before raising, so the host receives a
                 ' store request carrying the serialized settings.
-                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetValue, .Plugin = Me, .SettingName = "General"}
+                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                 aregvs.SettingValue = _Settings.SerializeToXML
-                aregvs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetValue
+                aregvs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
                 RaiseSettingAction(aregvs)
             End If
         End Sub
@@ -276,10 +276,10 @@ Namespace BOV_EPayments
         Private Sub GetSettings()
             ' get values
             If _Settings Is Nothing Then
-                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetValue, .Plugin = Me, .SettingName = "General"}
+                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                 RaiseSettingAction(aregvs)
                 If aregvs.SettingValue IsNot Nothing Then
-                    _Settings = clsPluginSettings09.DeserializeFromXML(CStr(aregvs.SettingValue))
+                    _Settings = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
                 Else
                     Throw New Exception("Could not get Settigns for this Plugin!")
                 End If

@@ -70,7 +70,7 @@ Namespace HSBC_EPayments
               ' Line elements are taken from any depth of PaymentData. With none, the file has a
               ' payment block with no transactions. Each Line must hold exactly one of each field
               ' read below.
-              For Each Pmt In PaymentData.Descendants(XName.Get("Line", ""))
+              For Each Pmt As XElement In PaymentData.Descendants(XName.Get("Line", ""))
                 Dim CdtrAcct As New J2SEPA.HSBC.CdtTrfTxInf
                 CdtrAcct.InstrId = Pmt.Descendants(XName.Get("InstrId", "")).Single.Value
                 ' The end-to-end id is generated per transaction, not taken from the input.
@@ -115,7 +115,7 @@ Namespace HSBC_EPayments
       Get
         If _SortOrder Is Nothing Then
           Dim _Settings As clsPluginSettings = Nothing
-          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettings, .Plugin = Me, .SettingName = "General"}
+          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
           RaiseSettingAction(EAS)
           If Not EAS.SettingValue Is Nothing Then _Settings = clsPluginSettings.DeserializeFromXML(EAS.SettingValue)
           If _Settings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
@@ -133,7 +133,7 @@ Namespace HSBC_EPayments
       Get
         If _Enabled Is Nothing Then
           Dim _Settings As clsPluginSettings = Nothing
-          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettings, .Plugin = Me, .SettingName = "General"}
+          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
           RaiseSettingAction(EAS)
           If Not EAS.SettingValue Is Nothing Then _Settings = clsPluginSettings.DeserializeFromXML(EAS.SettingValue)
           If _Settings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
@@ -280,7 +280,7 @@ Namespace HSBC_EPayments
     Private Sub GetSettings()
       If _Settings Is Nothing Then
         Dim PSEA = New J2BasePI.PluginSettingsEventArgs With {
-          .SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettings,
+          .SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting,
           .Plugin = Me,
           .SettingName = "General"
         }
@@ -296,13 +296,13 @@ Namespace HSBC_EPayments
     Private Sub SetSettings()
       If _Settings IsNot Nothing Then
         Dim PSEA = New J2BasePI.PluginSettingsEventArgs With {
-              .SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettings,
+              .SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting,
               .Plugin = Me,
               .SettingName = "General"
             }
         PSEA.SettingValue = _Settings.SerializeToXML
-        ' The args are raised as SetSettings, carrying the serialized settings.
-        PSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SetSettings
+        ' The args are raised as SetSetting, carrying the serialized settings.
+        PSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SetSetting
         RaiseSettingAction(PSEA)
       End If
     End Sub
