@@ -15,9 +15,6 @@ Friend Class HostedPlugin
     Public Stored As String
     Public ReadOnly Saved As New List(Of String)
 
-    Public Shared ReadOnly Property Plugins As New TheoryData(Of Type) From {
-        GetType(APS_EPayments.APS), GetType(BOV_EPayments.BOV), GetType(BOV_EPayments.BOV09), GetType(HSBC_EPayments.HSBC)}
-
     Public Sub New(pluginType As Type)
         Directory.CreateDirectory(Folder)
         Plugin = CType(Activator.CreateInstance(pluginType), iJ2BasePI)

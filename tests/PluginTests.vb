@@ -6,7 +6,8 @@ Imports <xmlns:p9="urn:iso:std:iso:20022:tech:xsd:pain.001.001.09">
 
 Public Class PluginTests
 
-    Public Shared ReadOnly Property Plugins As TheoryData(Of Type) = HostedPlugin.Plugins
+    Public Shared ReadOnly Property Plugins As New TheoryData(Of Type) From {
+        GetType(APS_EPayments.APS), GetType(BOV_EPayments.BOV), GetType(BOV_EPayments.BOV09), GetType(HSBC_EPayments.HSBC)}
 
     ''' <summary>The payment data and the stored settings that every version's document holds.</summary>
     Private Shared Sub AssertPayments(document As XElement, bic As String)
