@@ -91,9 +91,16 @@ Namespace J2SEPA
         ''' <summary>The N of pain.001.001.0N.</summary>
         Protected Version As Integer = 3
 
-        ''' <summary>Writes "SubscriberID-MsgId.xml" into DestinationDirectoryPath; False when it can't.</summary>
+        ''' <summary>"SubscriberID-MsgId.xml" in DestinationDirectoryPath.</summary>
+        Public ReadOnly Property FilePath As String
+            Get
+                Return IO.Path.Combine(DestinationDirectoryPath, $"{SubscriberID}-{MsgId}.xml")
+            End Get
+        End Property
+
+        ''' <summary>Writes the file at FilePath; False when it can't.</summary>
         Public Function SaveFile() As Boolean
-            Return Save(ToXml(), IO.Path.Combine(DestinationDirectoryPath, $"{SubscriberID}-{MsgId}.xml"))
+            Return Save(ToXml(), FilePath)
         End Function
 
         Friend Function ToXml() As XElement
@@ -187,7 +194,14 @@ Namespace J2SEPA.APS
         Public Property DestinationDirectoryPath As String
         Public ReadOnly Property GrpHdrList As New List(Of GrpHdr)
 
-        ''' <summary>Writes "FileRef.xml" into DestinationDirectoryPath; False when it can't.</summary>
+        ''' <summary>"FileRef.xml" in DestinationDirectoryPath.</summary>
+        Public ReadOnly Property FilePath As String
+            Get
+                Return IO.Path.Combine(DestinationDirectoryPath, FileRef & ".xml")
+            End Get
+        End Property
+
+        ''' <summary>Writes the file at FilePath; False when it can't.</summary>
         Public Function SaveFile() As Boolean
             Dim file = <PainSCTfh>
                            <FileHdr>
@@ -201,7 +215,7 @@ Namespace J2SEPA.APS
                            </FileHdr>
                            <%= From g In GrpHdrList Select g.ToXml %>
                        </PainSCTfh>
-            Return Save(file, IO.Path.Combine(DestinationDirectoryPath, FileRef & ".xml"))
+            Return Save(file, FilePath)
         End Function
     End Class
 

@@ -11,7 +11,8 @@ Friend Class HostedPlugin
     Public Const DebtorIBAN = "MT84MALT011000012345MTLCAST001S"
 
     Public ReadOnly Plugin As iJ2BasePI
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N"))
+    ''' <summary>Its name holds a Maltese letter, which the stored settings must keep.</summary>
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath, "Ħamrun-" & Guid.NewGuid.ToString("N"))
     Public Stored As String
     Public ReadOnly Saved As New List(Of String)
 

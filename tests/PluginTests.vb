@@ -30,7 +30,8 @@ Public Class PluginTests
         Using host As New HostedPlugin(GetType(APS_EPayments.APS))
             Assert.True(host.Pay())
 
-            Dim file = XElement.Load(Path.Combine(host.Folder, "REF001.xml"))
+            Assert.Equal(Path.Combine(host.Folder, "REF001.xml"), host.Payments.EPaymentFile.FullName)
+            Dim file = XElement.Load(host.Payments.EPaymentFile.FullName)
             Assert.Equal({"APSBMTMT", "1234", "REF001", "SCT", "I", "P", "1234"}, file.<FileHdr>.Elements.Select(Function(e) e.Value))
             Dim document = file.<p3:Document>.Single
             Assert.Equal($"PAIN001-771234{Date.Now:yyyyMMdd}001", document...<p3:MsgId>.Value)
@@ -45,6 +46,7 @@ Public Class PluginTests
         Using host As New HostedPlugin(GetType(BOV_EPayments.BOV))
             Assert.True(host.Pay())
 
+            Assert.Equal(host.Written, host.Payments.EPaymentFile.FullName)
             Dim document = XElement.Load(host.Written)
             Assert.Equal($"BOVSUB-{document...<p3:MsgId>.Value}.xml", Path.GetFileName(host.Written))
             Assert.Equal("BOVSUB", document...<p3:InitgPty>.<p3:Id>.<p3:OrgId>.<p3:Othr>.<p3:Id>.Value)
@@ -61,6 +63,7 @@ Public Class PluginTests
         Using host As New HostedPlugin(GetType(BOV_EPayments.BOV09))
             Assert.True(host.Pay())
 
+            Assert.Equal(host.Written, host.Payments.EPaymentFile.FullName)
             Dim document = XElement.Load(host.Written)
             Assert.Equal($"BOVSUB-{document...<p9:MsgId>.Value}.xml", Path.GetFileName(host.Written))
             Assert.Equal("BOVSUB", document...<p9:InitgPty>.<p9:Id>.<p9:OrgId>.<p9:Othr>.<p9:Id>.Value)
@@ -79,6 +82,7 @@ Public Class PluginTests
         Using host As New HostedPlugin(GetType(HSBC_EPayments.HSBC))
             Assert.True(host.Pay())
 
+            Assert.Equal(host.Written, host.Payments.EPaymentFile.FullName)
             Dim document = XElement.Load(host.Written)
             Assert.Equal($"HSBCSUB0001-{document...<p2:MsgId>.Value}.xml", Path.GetFileName(host.Written))
             Assert.Single(document.<p2:pain.001.001.02>)

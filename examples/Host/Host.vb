@@ -33,6 +33,7 @@ Module Host
                 payments.PaymentData = XElement.Load(args(2))
                 Dim written = payments.GenerateEPaymentFile
                 Console.WriteLine($"GenerateEPaymentFile: {written}")
+                Console.WriteLine($"EPaymentFile: {payments.EPaymentFile?.FullName}")
                 Return If(written, 0, 1)
             Catch ex As Exception
                 Console.WriteLine(ex.Message)

@@ -109,6 +109,7 @@ Public Class APS
                 myAPS.DestinationDirectoryPath = Environment.ExpandEnvironmentVariables(_Settings.DestinationDirectoryPath)
 
                 blnError = Not myAPS.SaveFile()
+                _EPaymentFile = If(blnError, Nothing, New IO.FileInfo(myAPS.FilePath))
 
             Else
                 blnError = True
@@ -176,8 +177,8 @@ Public Class APS
 
     Public ReadOnly Property SortOrder As Byte Implements IIBSPI.SortOrder
         Get
-            ' This is cached after the first read, separately from _Settings, and EditSettings
-            ' does not clear it.
+            ' This is cached after the first read, separately from _Settings, until SetSettings
+            ' saves new values.
             If _SortOrder Is Nothing Then
                 Dim mySettings As clsPluginSettings = Nothing
                 Dim myArgs As New PluginSettingsEventArgs With {.SettingAction = Nothing, .Plugin = Me, .SettingName = "General"}
@@ -308,6 +309,8 @@ Public Class APS
             myArgs.SettingValue = _Settings.SerializeToXML
             myArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
             RaiseSettingAction(myArgs)
+            _SortOrder = Nothing
+            _Enabled = Nothing
         End If
 
     End Sub

@@ -68,9 +68,8 @@ Namespace APS_EPayments
       Dim serializer = New Xml.Serialization.XmlSerializer(GetType(clsPluginSettings))
 
       Using ms = New System.IO.MemoryStream
-        ' ASCII writes exactly one byte per character, so the string length equals the number of
-        ' bytes written.
-        ms.Write(System.Text.Encoding.ASCII.GetBytes(XMLString), 0, XMLString.Length)
+        ' The text is written as UTF-8, as SerializeToXML reads it, every byte of it.
+        ms.Write(System.Text.Encoding.UTF8.GetBytes(XMLString), 0, System.Text.Encoding.UTF8.GetByteCount(XMLString))
         ' Rewind first, or Deserialize would start reading at the end of the stream.
         ms.Seek(0, IO.SeekOrigin.Begin)
         ' An empty string gives a default instance instead of a deserializer error.

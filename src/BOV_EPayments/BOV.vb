@@ -102,6 +102,8 @@ Namespace BOV_EPayments
                 ' above is overwritten here.
                 e.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
                 RaiseSettingAction(e)
+                _SortOrder = Nothing
+                _Enabled = Nothing
 
             End If
         End Sub
@@ -255,6 +257,7 @@ Namespace BOV_EPayments
 
                     'Generate
                     _bErrorsEncountered = Not mySEPAFile.SaveFile
+                    _EPaymentFile = If(_bErrorsEncountered, Nothing, New IO.FileInfo(mySEPAFile.FilePath))
 
                 Else
                     _bErrorsEncountered = True
@@ -270,9 +273,8 @@ Namespace BOV_EPayments
         End Function
 
         ''' <summary>
-        ''' Read once from the host and cached for the life of this instance. It does not use the
-        ''' _Settings cache, so a value saved later through EditSettings is not seen until a new
-        ''' instance is created.
+        ''' Read from the host and cached until SetSettings saves new values. It does not use the
+        ''' _Settings cache.
         ''' </summary>
         Public ReadOnly Property SortOrder As Byte Implements iJ2BasePI.SortOrder
             Get
@@ -301,7 +303,7 @@ Namespace BOV_EPayments
         End Property
 
         ''' <summary>
-        ''' Cached the same way as SortOrder: the first read fixes the value for this instance.
+        ''' Cached the same way as SortOrder.
         ''' </summary>
         Public ReadOnly Property Enabled As Boolean Implements iJ2BasePI.Enabled
             Get
@@ -490,9 +492,8 @@ Namespace BOV_EPayments
         Public Property BatchBooking As Boolean = True
 
         ''' <summary>
-        ''' An empty string returns a settings object with default values. ASCII gives one byte per
-        ''' character, so the byte count written equals XMLString.Length. Characters outside ASCII
-        ''' become '?'.
+        ''' An empty string returns a settings object with default values. The text is written as
+        ''' UTF-8, as SerializeToXML reads it.
         ''' </summary>
         Public Shared Function DeserializeFromXML(ByVal XMLString As String) As clsPluginSettings
             Dim _XmlSerializer As New System.Xml.Serialization.XmlSerializer(GetType(clsPluginSettings))
@@ -500,7 +501,7 @@ Namespace BOV_EPayments
 
             Using m As New MemoryStream
 
-                m.Write(System.Text.Encoding.ASCII.GetBytes(XMLString), 0, XMLString.Length)
+                m.Write(System.Text.Encoding.UTF8.GetBytes(XMLString), 0, System.Text.Encoding.UTF8.GetByteCount(XMLString))
                 m.Seek(0, SeekOrigin.Begin)
 
                 If m.Length > 0 Then

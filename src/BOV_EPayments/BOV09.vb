@@ -34,8 +34,7 @@ Namespace BOV_EPayments
         ''' <remarks></remarks>
         Public ReadOnly Property SortOrder As Byte Implements iJ2BasePI.SortOrder
             Get
-                ' The value is read from the host once and then cached for the object's life.
-                ' Later edits through EditSettings do not change it.
+                ' The value is read from the host and cached until SetSettings saves new values.
                 If Not _SortOrder.HasValue Then
                     Dim valueOBJ As clsPluginSettings = Nothing
                     Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
@@ -61,7 +60,7 @@ Namespace BOV_EPayments
         ''' <remarks></remarks>
         Public ReadOnly Property Enabled As Boolean Implements iJ2BasePI.Enabled
             Get
-                ' Same one-time caching as SortOrder. The first read throws if the host returns no
+                ' Same caching as SortOrder. The first read throws if the host returns no
                 ' settings.
                 If Not Me._Enabled.HasValue Then
                     Dim valueOBJ As clsPluginSettings = Nothing
@@ -250,6 +249,8 @@ Namespace BOV_EPayments
                 aregvs.SettingValue = _Settings.SerializeToXML
                 aregvs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
                 RaiseSettingAction(aregvs)
+                _SortOrder = Nothing
+                _Enabled = Nothing
             End If
         End Sub
 
@@ -452,6 +453,7 @@ Namespace BOV_EPayments
 
                     ' Save the file
                     blnError = Not sepaDoc.SaveFile
+                    _EPaymentFile = If(blnError, Nothing, New IO.FileInfo(sepaDoc.FilePath))
                 Else
                     blnError = True
                     Trace.WriteLine("Error : Invalid BIC!", "BOV SEPA File")

@@ -90,6 +90,7 @@ Namespace HSBC_EPayments
             Pain001.OrganizationOtherIdentification = Guid.NewGuid.ToString("N")
             ' A False from SaveFile is reported as failure.
             blnError = Not Pain001.SaveFile
+            _EPaymentFile = If(blnError, Nothing, New IO.FileInfo(Pain001.FilePath))
           Case Else
             blnError = True
             Throw New J2.J2Errors.myAppException("The BIC '{0}' provided is invalid for HSBC".FormatWith(PluginBIC))
@@ -107,7 +108,7 @@ Namespace HSBC_EPayments
 
 #Region "iJ2BasePI interface classes"
     ''' <summary>
-    ''' Read from the host once and then cached, so later settings edits do not change it. This uses
+    ''' Read from the host and cached until SetSettings saves new values. This uses
     ''' a local settings object, so the _Settings field is not filled.
     ''' </summary>
     Private _SortOrder As Byte? = Nothing
@@ -304,6 +305,8 @@ Namespace HSBC_EPayments
         ' The args are raised as SetSetting, carrying the serialized settings.
         PSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SetSetting
         RaiseSettingAction(PSEA)
+        _SortOrder = Nothing
+        _Enabled = Nothing
       End If
     End Sub
 #End Region

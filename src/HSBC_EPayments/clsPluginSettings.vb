@@ -75,8 +75,8 @@ Namespace HSBC_EPayments
         Property BatchBooking As Boolean = True
 
         ''' <summary>
-        ''' An empty string returns default settings. Text is written as ASCII, one byte per
-        ''' character, so characters outside ASCII become '?'.
+        ''' An empty string returns default settings. Text is written as UTF-8, as SerializeToXML
+        ''' reads it.
         ''' </summary>
         Public Shared Function DeserializeFromXML(ByVal XMLString As String) As clsPluginSettings
             Dim _XmlSerializer As New System.Xml.Serialization.XmlSerializer(GetType(clsPluginSettings))
@@ -84,7 +84,7 @@ Namespace HSBC_EPayments
 
             Using m As New System.IO.MemoryStream
 
-                m.Write(System.Text.Encoding.ASCII.GetBytes(XMLString), 0, XMLString.Length)
+                m.Write(System.Text.Encoding.UTF8.GetBytes(XMLString), 0, System.Text.Encoding.UTF8.GetByteCount(XMLString))
                 m.Seek(0, System.IO.SeekOrigin.Begin)
 
                 If m.Length > 0 Then
