@@ -1,18 +1,13 @@
 Imports System.IO
-Imports NORVORA.FileSystemHelper
-Imports NORVORA.J2Date
-Imports NORVORA.J2Errors
-Imports NORVORA.StringExtensions
-Imports NORVORA.ValueTypeExtensions
+Imports J2.J2Errors
+Imports J2.StringExtensions
 Imports J2BasePI
 Imports J2BasePI.App_Library
 Imports J2BasePI.PluginSettingsEventArgs
 Imports J2SEPA.BOV
 Imports System.Xml.Linq
 Imports System.Reflection
-Imports NORVORA.AssemblyExtensions
-Imports J2BasePI.App_Library.J2Controls.Forms
-Imports NORVORA.Forms
+Imports J2.AssemblyExtensions
 
 Namespace BOV_EPayments
 
