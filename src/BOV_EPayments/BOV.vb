@@ -165,9 +165,9 @@ Namespace BOV_EPayments
                 ' Single throws unless there is exactly one Header element holding exactly one BIC
                 ' element at any depth. Malformed payment data therefore fails here, before any
                 ' file is built.
-                Dim V = PaymentData.Descendants("Header").Single.Descendants("BIC").Single.Value
+                Dim strBIC = PaymentData.Descendants("Header").Single.Descendants("BIC").Single.Value
                 ' Only this one BIC is accepted, by an exact, case-sensitive string comparison.
-                If V IsNot Nothing AndAlso V.Equals("VALLMTMT") Then
+                If strBIC IsNot Nothing AndAlso strBIC.Equals("VALLMTMT") Then
 
                     mySEPAFile.Nm = PaymentData.Descendants("Header").Single.Descendants("Nm").Single.Value
 
@@ -182,7 +182,7 @@ Namespace BOV_EPayments
                         .ReqdExctnDt = PaymentData.Descendants("Header").Single.Elements("ReqdExctnDt").Single.Value,
                         .Nm = PaymentData.Descendants("Header").Single.Descendants("Nm").Single.Value,
                         .IBAN = PaymentData.Descendants("Header").Single.Descendants("IBAN").Single.Value,
-                        .BIC = V
+                        .BIC = strBIC
                    }
 
                     'ADDRESS -----------------------------------------------------------------------------------------------------------------------------------------
@@ -264,7 +264,7 @@ Namespace BOV_EPayments
                     Trace.WriteLine("Error : Invalid BIC!", "BOV SEPA File")
                     ' The exception leaves the method, so on this path the final trace line and
                     ' the return are not reached.
-                    Throw New J2.J2Errors.myAppException("The BIC '{0}' provided is invalid for BOV".FormatWith(V))
+                    Throw New J2.J2Errors.myAppException("The BIC '{0}' provided is invalid for BOV".FormatWith(strBIC))
                 End If
             End If
 
@@ -279,7 +279,7 @@ Namespace BOV_EPayments
         Public ReadOnly Property SortOrder As Byte Implements iJ2BasePI.SortOrder
             Get
                 If Not _SortOrder.HasValue Then
-                    Dim _Settings As clsPluginSettings = Nothing
+                    Dim mySettings As clsPluginSettings = Nothing
 
                     Dim e = New PluginSettingsEventArgs With {
                     .SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting,
@@ -289,13 +289,13 @@ Namespace BOV_EPayments
                     RaiseSettingAction(e)
 
                     If e IsNot Nothing AndAlso e.SettingValue IsNot Nothing Then
-                        _Settings = clsPluginSettings.DeserializeFromXML(e.SettingValue)
+                        mySettings = clsPluginSettings.DeserializeFromXML(e.SettingValue)
                     End If
-                    If _Settings Is Nothing Then
+                    If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
                     End If
 
-                    _SortOrder = _Settings.SortOrder
+                    _SortOrder = mySettings.SortOrder
                 End If
 
                 Return _SortOrder
@@ -308,7 +308,7 @@ Namespace BOV_EPayments
         Public ReadOnly Property Enabled As Boolean Implements iJ2BasePI.Enabled
             Get
                 If Not _Enabled.HasValue Then
-                    Dim _Settings As clsPluginSettings = Nothing
+                    Dim mySettings As clsPluginSettings = Nothing
 
                     Dim e = New PluginSettingsEventArgs With {
                    .SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting,
@@ -318,13 +318,13 @@ Namespace BOV_EPayments
                     RaiseSettingAction(e)
 
                     If e IsNot Nothing AndAlso e.SettingValue IsNot Nothing Then
-                        _Settings = clsPluginSettings.DeserializeFromXML(e.SettingValue)
+                        mySettings = clsPluginSettings.DeserializeFromXML(e.SettingValue)
                     End If
-                    If _Settings Is Nothing Then
+                    If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
                     End If
 
-                    _Enabled = _Settings.Enabled
+                    _Enabled = mySettings.Enabled
                 End If
 
                 Return _Enabled

@@ -31,16 +31,16 @@ Namespace BOV_EPayments
             Get
                 ' The value is read from the host and cached until SetSettings saves new values.
                 If Not _SortOrder.HasValue Then
-                    Dim valueOBJ As clsPluginSettings = Nothing
-                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-                    RaiseSettingAction(aregvs)
-                    If aregvs.SettingValue IsNot Nothing Then
-                        valueOBJ = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
+                    Dim mySettings As clsPluginSettings = Nothing
+                    Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+                    RaiseSettingAction(args)
+                    If args.SettingValue IsNot Nothing Then
+                        mySettings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
                     End If
-                    If valueOBJ Is Nothing Then
+                    If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
                     End If
-                    Me._SortOrder = valueOBJ.SortOrder
+                    Me._SortOrder = mySettings.SortOrder
                 End If
                 Return CType(Me._SortOrder, Byte)
             End Get
@@ -58,16 +58,16 @@ Namespace BOV_EPayments
                 ' Same caching as SortOrder. The first read throws if the host returns no
                 ' settings.
                 If Not Me._Enabled.HasValue Then
-                    Dim valueOBJ As clsPluginSettings = Nothing
-                    Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-                    RaiseSettingAction(aregvs)
-                    If aregvs.SettingValue IsNot Nothing Then
-                        valueOBJ = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
+                    Dim mySettings As clsPluginSettings = Nothing
+                    Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+                    RaiseSettingAction(args)
+                    If args.SettingValue IsNot Nothing Then
+                        mySettings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
                     End If
-                    If valueOBJ Is Nothing Then
+                    If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
                     End If
-                    Me._Enabled = valueOBJ.Enabled
+                    Me._Enabled = mySettings.Enabled
                 End If
 
                 Return CType(Me._Enabled, Boolean)
@@ -240,10 +240,10 @@ Namespace BOV_EPayments
             If _Settings IsNot Nothing Then
                 ' The arguments are switched to SetSetting before raising, so the host receives a
                 ' store request carrying the serialized settings.
-                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-                aregvs.SettingValue = _Settings.SerializeToXML
-                aregvs.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
-                RaiseSettingAction(aregvs)
+                Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+                args.SettingValue = _Settings.SerializeToXML
+                args.SettingAction = PluginSettingsEventArgs.enumSettingAction.SetSetting
+                RaiseSettingAction(args)
                 _SortOrder = Nothing
                 _Enabled = Nothing
             End If
@@ -272,10 +272,10 @@ Namespace BOV_EPayments
         Private Sub GetSettings()
             ' get values
             If _Settings Is Nothing Then
-                Dim aregvs = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-                RaiseSettingAction(aregvs)
-                If aregvs.SettingValue IsNot Nothing Then
-                    _Settings = clsPluginSettings.DeserializeFromXML(CStr(aregvs.SettingValue))
+                Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+                RaiseSettingAction(args)
+                If args.SettingValue IsNot Nothing Then
+                    _Settings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
                 Else
                     Throw New Exception("Could not get Settigns for this Plugin!")
                 End If

@@ -53,12 +53,12 @@ Namespace HSBC_EPayments
       If Not PaymentData Is Nothing Then
         ' Header must occur exactly once and hold exactly one BIC element. Single throws on none
         ' or on several.
-        Dim PluginBIC = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("BIC", "")).Single.Value
-        Select Case PluginBIC
+        Dim HeaderBIC = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("BIC", "")).Single.Value
+        Select Case HeaderBIC
           Case Is = "MMEBMTMT"
             Pain001.Nm = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("Nm", "")).Single.Value
-            Dim Pain001Lines = New J2SEPA.HSBC.PmtInf
-            With Pain001Lines
+            Dim PmtInf = New J2SEPA.HSBC.PmtInf
+            With PmtInf
               ' PmtInfList is still empty here, so this is always "1".
               .PmtInfId = (Pain001.PmtInfList.Count + 1).ToString
               .BtchBookg = _Settings.BatchBooking
@@ -66,24 +66,24 @@ Namespace HSBC_EPayments
               .ReqdExctnDt = CDate(PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("ReqdExctnDt", "")).Single.Value)
               .Nm = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("Nm", "")).Single.Value
               .IBAN = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("IBAN", "")).Single.Value
-              .BIC = PluginBIC
+              .BIC = HeaderBIC
               ' Line elements are taken from any depth of PaymentData. With none, the file has a
               ' payment block with no transactions. Each Line must hold exactly one of each field
               ' read below.
               For Each Pmt As XElement In PaymentData.Descendants(XName.Get("Line", ""))
-                Dim CdtrAcct As New J2SEPA.HSBC.CdtTrfTxInf
-                CdtrAcct.InstrId = Pmt.Descendants(XName.Get("InstrId", "")).Single.Value
+                Dim Transaction As New J2SEPA.HSBC.CdtTrfTxInf
+                Transaction.InstrId = Pmt.Descendants(XName.Get("InstrId", "")).Single.Value
                 ' The end-to-end id is generated per transaction, not taken from the input.
-                CdtrAcct.EndToEndId = Guid.NewGuid.ToString("N")
+                Transaction.EndToEndId = Guid.NewGuid.ToString("N")
                 ' CDec also uses the current culture's decimal separator.
-                CdtrAcct.InstdAmt = CDec(Pmt.Descendants(XName.Get("InstdAmt", "")).Single.Value)
-                CdtrAcct.BIC = Pmt.Descendants(XName.Get("BIC", "")).Single.Value
-                CdtrAcct.Nm = Pmt.Descendants(XName.Get("Nm", "")).Single.Value
-                CdtrAcct.IBAN = Pmt.Descendants(XName.Get("IBAN", "")).Single.Value
-                .CdtTrfTxInfList.Add(CdtrAcct)
+                Transaction.InstdAmt = CDec(Pmt.Descendants(XName.Get("InstdAmt", "")).Single.Value)
+                Transaction.BIC = Pmt.Descendants(XName.Get("BIC", "")).Single.Value
+                Transaction.Nm = Pmt.Descendants(XName.Get("Nm", "")).Single.Value
+                Transaction.IBAN = Pmt.Descendants(XName.Get("IBAN", "")).Single.Value
+                .CdtTrfTxInfList.Add(Transaction)
               Next
             End With
-            Pain001.PmtInfList.Add(Pain001Lines)
+            Pain001.PmtInfList.Add(PmtInf)
             Pain001.SubscriberID = _Settings.SubscriberID
             ' %NAME% variables in the folder path are expanded. A Nothing path throws.
             Pain001.DestinationDirectoryPath = Environment.ExpandEnvironmentVariables(_Settings.DestinationDirectoryPath)
@@ -93,7 +93,7 @@ Namespace HSBC_EPayments
             _EPaymentFile = If(blnError, Nothing, New IO.FileInfo(Pain001.FilePath))
           Case Else
             blnError = True
-            Throw New J2.J2Errors.myAppException("The BIC '{0}' provided is invalid for HSBC".FormatWith(PluginBIC))
+            Throw New J2.J2Errors.myAppException("The BIC '{0}' provided is invalid for HSBC".FormatWith(HeaderBIC))
         End Select
       End If
       Return Not blnError
@@ -115,12 +115,12 @@ Namespace HSBC_EPayments
     Public ReadOnly Property SortOrder As Byte Implements J2BasePI.iJ2BasePI.SortOrder
       Get
         If _SortOrder Is Nothing Then
-          Dim _Settings As clsPluginSettings = Nothing
-          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-          RaiseSettingAction(EAS)
-          If Not EAS.SettingValue Is Nothing Then _Settings = clsPluginSettings.DeserializeFromXML(EAS.SettingValue)
-          If _Settings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
-          _SortOrder = _Settings.SortOrder
+          Dim mySettings As clsPluginSettings = Nothing
+          Dim PSEA = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+          RaiseSettingAction(PSEA)
+          If Not PSEA.SettingValue Is Nothing Then mySettings = clsPluginSettings.DeserializeFromXML(PSEA.SettingValue)
+          If mySettings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
+          _SortOrder = mySettings.SortOrder
         End If
         Return _SortOrder.Value
       End Get
@@ -133,12 +133,12 @@ Namespace HSBC_EPayments
     Public ReadOnly Property Enabled As Boolean Implements J2BasePI.iJ2BasePI.Enabled
       Get
         If _Enabled Is Nothing Then
-          Dim _Settings As clsPluginSettings = Nothing
-          Dim EAS = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
-          RaiseSettingAction(EAS)
-          If Not EAS.SettingValue Is Nothing Then _Settings = clsPluginSettings.DeserializeFromXML(EAS.SettingValue)
-          If _Settings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
-          _Enabled = _Settings.Enabled
+          Dim mySettings As clsPluginSettings = Nothing
+          Dim PSEA = New J2BasePI.PluginSettingsEventArgs() With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
+          RaiseSettingAction(PSEA)
+          If Not PSEA.SettingValue Is Nothing Then mySettings = clsPluginSettings.DeserializeFromXML(PSEA.SettingValue)
+          If mySettings Is Nothing Then Throw New Exception("Settings values could not be deserialized!")
+          _Enabled = mySettings.Enabled
         End If
         Return _Enabled.Value
       End Get
@@ -233,13 +233,13 @@ Namespace HSBC_EPayments
 
 #End Region
 
-#Region "J2BasePI.ijJ2BaseSettingsPI Interface"
+#Region "J2BasePI.iJ2BaseSettingsPI Interface"
     ''' <summary>
-    ''' Defined by ijJ2BaseSettingsPI interface. Implemets the enumSettingsType.
+    ''' Defined by iJ2BaseSettingsPI interface. Implements the enumSettingsType.
     ''' </summary>
     Public Property enuSettingsType As J2BasePI.App_Library.enumPluginSettingsType = Nothing Implements J2BasePI.iJ2BaseSettingsPI.enuSettingsType
     ''' <summary>
-    ''' Defined by ijJ2BaseSettingsPI interface. Implemets the GetSuffixName.
+    ''' Defined by iJ2BaseSettingsPI interface. Implements the GetSuffixName.
     ''' </summary>
     Public Property GetSuffixName As String = "" Implements J2BasePI.iJ2BaseSettingsPI.GetSuffixName
 
@@ -264,9 +264,9 @@ Namespace HSBC_EPayments
     Public Sub EditSettings() Implements J2BasePI.iJ2BaseSettingsPI.EditSettings
       GetSettings()
       ' Cancel starts as True, so the edit is discarded unless a handler clears it.
-      Dim PGG As New System.ComponentModel.CancelEventArgs() With {.Cancel = True}
-      RaiseEvent PropertyGridSettings(_Settings, PGG)
-      If Not PGG.Cancel Then
+      Dim CancelArgs As New System.ComponentModel.CancelEventArgs() With {.Cancel = True}
+      RaiseEvent PropertyGridSettings(_Settings, CancelArgs)
+      If Not CancelArgs.Cancel Then
         SetSettings()
       Else
         ' Dropping the edited instance makes the next read reload the stored values, undoing any
