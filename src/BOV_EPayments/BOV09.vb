@@ -35,14 +35,14 @@ Namespace BOV_EPayments
                     Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                     RaiseSettingAction(args)
                     If args.SettingValue IsNot Nothing Then
-                        mySettings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
+                        mySettings = clsPluginSettings.DeserializeFromXML(args.SettingValue)
                     End If
                     If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
                     End If
                     Me._SortOrder = mySettings.SortOrder
                 End If
-                Return CType(Me._SortOrder, Byte)
+                Return Me._SortOrder.Value
             End Get
         End Property
 
@@ -62,7 +62,7 @@ Namespace BOV_EPayments
                     Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                     RaiseSettingAction(args)
                     If args.SettingValue IsNot Nothing Then
-                        mySettings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
+                        mySettings = clsPluginSettings.DeserializeFromXML(args.SettingValue)
                     End If
                     If mySettings Is Nothing Then
                         Throw New Exception("Settings values could not be deserialized!")
@@ -70,7 +70,7 @@ Namespace BOV_EPayments
                     Me._Enabled = mySettings.Enabled
                 End If
 
-                Return CType(Me._Enabled, Boolean)
+                Return Me._Enabled.Value
             End Get
         End Property
 
@@ -155,8 +155,7 @@ Namespace BOV_EPayments
         ''' <remarks></remarks>
         Public ReadOnly Property DLLFile As String Implements iJ2BasePI.DLLFile
             Get
-                Dim f As New FileInfo(Assembly.GetExecutingAssembly.Location)
-                Return (f.FullName)
+                Return New FileInfo(Assembly.GetExecutingAssembly.Location).FullName
             End Get
         End Property
 
@@ -275,7 +274,7 @@ Namespace BOV_EPayments
                 Dim args = New PluginSettingsEventArgs With {.SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting, .Plugin = Me, .SettingName = "General"}
                 RaiseSettingAction(args)
                 If args.SettingValue IsNot Nothing Then
-                    _Settings = clsPluginSettings.DeserializeFromXML(CStr(args.SettingValue))
+                    _Settings = clsPluginSettings.DeserializeFromXML(args.SettingValue)
                 Else
                     Throw New Exception("Could not get Settigns for this Plugin!")
                 End If

@@ -53,33 +53,33 @@ Namespace HSBC_EPayments
       If Not PaymentData Is Nothing Then
         ' Header must occur exactly once and hold exactly one BIC element. Single throws on none
         ' or on several.
-        Dim HeaderBIC = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("BIC", "")).Single.Value
+        Dim HeaderBIC = PaymentData.Descendants("Header").Single.Descendants("BIC").Single.Value
         Select Case HeaderBIC
-          Case Is = "MMEBMTMT"
-            Pain001.Nm = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("Nm", "")).Single.Value
+          Case "MMEBMTMT"
+            Pain001.Nm = PaymentData.Descendants("Header").Single.Descendants("Nm").Single.Value
             Dim PmtInf = New J2SEPA.HSBC.PmtInf
             With PmtInf
               ' PmtInfList is still empty here, so this is always "1".
               .PmtInfId = (Pain001.PmtInfList.Count + 1).ToString
               .BtchBookg = _Settings.BatchBooking
               ' CDate parses with the current culture, so the date text must match it.
-              .ReqdExctnDt = CDate(PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("ReqdExctnDt", "")).Single.Value)
-              .Nm = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("Nm", "")).Single.Value
-              .IBAN = PaymentData.Descendants(XName.Get("Header", "")).Single.Descendants(XName.Get("IBAN", "")).Single.Value
+              .ReqdExctnDt = CDate(PaymentData.Descendants("Header").Single.Descendants("ReqdExctnDt").Single.Value)
+              .Nm = PaymentData.Descendants("Header").Single.Descendants("Nm").Single.Value
+              .IBAN = PaymentData.Descendants("Header").Single.Descendants("IBAN").Single.Value
               .BIC = HeaderBIC
               ' Line elements are taken from any depth of PaymentData. With none, the file has a
               ' payment block with no transactions. Each Line must hold exactly one of each field
               ' read below.
-              For Each Pmt As XElement In PaymentData.Descendants(XName.Get("Line", ""))
+              For Each Pmt As XElement In PaymentData.Descendants("Line")
                 Dim Transaction As New J2SEPA.HSBC.CdtTrfTxInf
-                Transaction.InstrId = Pmt.Descendants(XName.Get("InstrId", "")).Single.Value
+                Transaction.InstrId = Pmt.Descendants("InstrId").Single.Value
                 ' The end-to-end id is generated per transaction, not taken from the input.
                 Transaction.EndToEndId = Guid.NewGuid.ToString("N")
                 ' CDec also uses the current culture's decimal separator.
-                Transaction.InstdAmt = CDec(Pmt.Descendants(XName.Get("InstdAmt", "")).Single.Value)
-                Transaction.BIC = Pmt.Descendants(XName.Get("BIC", "")).Single.Value
-                Transaction.Nm = Pmt.Descendants(XName.Get("Nm", "")).Single.Value
-                Transaction.IBAN = Pmt.Descendants(XName.Get("IBAN", "")).Single.Value
+                Transaction.InstdAmt = CDec(Pmt.Descendants("InstdAmt").Single.Value)
+                Transaction.BIC = Pmt.Descendants("BIC").Single.Value
+                Transaction.Nm = Pmt.Descendants("Nm").Single.Value
+                Transaction.IBAN = Pmt.Descendants("IBAN").Single.Value
                 .CdtTrfTxInfList.Add(Transaction)
               Next
             End With
